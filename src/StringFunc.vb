@@ -53,6 +53,14 @@ Public Class StringFunc
     End Function
 
     ''' <summary>
+    ''' the digits that the text holds, "AB12" gives "12"; "" where it holds none
+    ''' </summary>
+    ''' <param name="OrigText">source</param>
+    Public Shared Function Get_NumberFromString(ByVal OrigText As String) As String
+        Return Regex.Replace(OrigText, "[^0-9]", String.Empty)
+    End Function
+
+    ''' <summary>
     ''' get current timestamp
     ''' </summary>
     Public Shared Function GetTimeStamp() As String

@@ -1,0 +1,74 @@
+Imports System.IO
+Imports DocumentFormat.OpenXml.Packaging
+Imports DocumentFormat.OpenXml.Spreadsheet
+Imports Xunit
+
+Public Class OpenXMLXLSXHelperTests
+
+    Private ReadOnly _folder As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString())
+
+    ''' <summary>Each sheet's name with its cells, as "reference" -> "type:text".</summary>
+    Private Shared Function ReadWorkbook(ByVal file As String) As Dictionary(Of String, Dictionary(Of String, String))
+        Dim sheets As New Dictionary(Of String, Dictionary(Of String, String))
+        Using doc As SpreadsheetDocument = SpreadsheetDocument.Open(file, False)
+            For Each s As Sheet In doc.WorkbookPart.Workbook.Sheets.Elements(Of Sheet)()
+                Dim part As WorksheetPart = doc.WorkbookPart.GetPartById(s.Id)
+                sheets(s.Name) = part.Worksheet.Descendants(Of Cell)().ToDictionary(
+                    Function(c) c.CellReference.Value, Function(c) c.DataType.Value.ToString() & ":" & c.CellValue.Text)
+            Next
+        End Using
+        Return sheets
+    End Function
+
+    Private Shared Function People() As DataTable
+        Dim tbl As New DataTable("People")
+        tbl.Columns.Add("Name", GetType(String))
+        tbl.Columns.Add("Age", GetType(Integer))
+        tbl.Columns.Add("Member", GetType(Boolean))
+        tbl.Rows.Add("Ann", 41, True)
+        tbl.Rows.Add("Bob", DBNull.Value, False)
+        Return tbl
+    End Function
+
+    <Fact>
+    Public Sub ExportsDataTableWithHeaderSheetNameAndStartRow()
+        Assert.True(New OpenXMLXLSXHelper().ExportDatatableToXLSX(People(), _folder, "people", True, "Staff", 3))
+
+        Dim cells = ReadWorkbook(Path.Combine(_folder, "people.xlsx"))("Staff")
+        Assert.Equal("String:Name", cells("A3"))
+        Assert.Equal("String:Ann", cells("A4"))
+        Assert.Equal("Number:41", cells("B4"))
+        Assert.Equal("Boolean:True", cells("C4"))
+        Assert.Equal("Error:", cells("B5"))
+        Assert.Equal(9, cells.Count)
+    End Sub
+
+    <Fact>
+    Public Sub ExportsWithoutHeaderToSheet1()
+        Assert.True(New OpenXMLXLSXHelper().ExportDatatableToXLSX(People(), _folder, "plain.xlsx", False, " "))
+
+        Dim book = ReadWorkbook(Path.Combine(_folder, "plain.xlsx"))
+        Assert.Equal({"Sheet1"}, book.Keys)
+        Assert.Equal("String:Ann", book("Sheet1")("A1"))
+        Assert.Equal("String:Bob", book("Sheet1")("A2"))
+    End Sub
+
+    <Fact>
+    Public Sub ExportsDataSetOneSheetPerTable()
+        Dim ds As New DataSet
+        ds.Tables.Add(People())
+        Dim codes As New DataTable(" Codes ")
+        codes.Columns.Add("Code", GetType(Decimal))
+        codes.Rows.Add(1.5D)
+        ds.Tables.Add(codes)
+
+        Assert.True(New OpenXMLXLSXHelper().ExportDataSetToXLSX(ds, _folder, "set"))
+
+        Dim book = ReadWorkbook(Path.Combine(_folder, "set.xlsx"))
+        Assert.Equal({"People", "Codes"}, book.Keys)
+        Assert.Equal("String:Ann", book("People")("A2"))
+        Assert.Equal("String:Code", book("Codes")("A1"))
+        Assert.Equal("Number:1.5", book("Codes")("A2"))
+    End Sub
+
+End Class
