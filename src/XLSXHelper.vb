@@ -112,7 +112,7 @@ Public Class XLSXHelper
     If FileType = ExportFileType.PDF Then
       xlBook.ExportAsFixedFormat(Excel.XlFixedFormatType.xlTypePDF, strFileName, Data.AcceptRejectRule.Cascade, False, False)
     ElseIf FileType = ExportFileType.CSV Then
-      xlBook.ExportAsFixedFormat(Excel.XlFileFormat.xlCSV, strFileName)
+      xlBook.SaveAs(strFileName, FileFormat:=Excel.XlFileFormat.xlCSV)
     Else
       xlBook.SaveAs(strFileName)
     End If
@@ -126,6 +126,7 @@ Public Class XLSXHelper
     ReleaseExcelObject(xlApp)
     ReleaseExcelObject(xlBook)
     ReleaseExcelObject(xlSheet)
+    Return True
   End Function
 
 #End Region
@@ -218,7 +219,7 @@ Public Class XLSXHelper
     If FileType = ExportFileType.PDF Then
       xlBook.ExportAsFixedFormat(Excel.XlFixedFormatType.xlTypePDF, strFileName, Data.AcceptRejectRule.Cascade, False, False)
     ElseIf FileType = ExportFileType.CSV Then
-      xlBook.ExportAsFixedFormat(Excel.XlFileFormat.xlCSV, strFileName)
+      xlBook.SaveAs(strFileName, FileFormat:=Excel.XlFileFormat.xlCSV)
     Else
       xlBook.SaveAs(strFileName)
     End If
@@ -231,6 +232,7 @@ Public Class XLSXHelper
     ReleaseExcelObject(xlBook)
     ReleaseExcelObject(xlSheet)
 
+    Return True
   End Function
 
   ''' <summary>
@@ -292,7 +294,7 @@ Public Class XLSXHelper
     ' gives "C:\Out\".
     xpos = FileName.LastIndexOf("\")
     PathName = FileName.Substring(0, xpos + 1)
-    If Not Directory.Exists(PathName) Then Directory.CreateDirectory(PathName)
+    If PathName <> "" AndAlso Not Directory.Exists(PathName) Then Directory.CreateDirectory(PathName)
 
     xlApp = New Excel.Application
     If File.Exists(ExcelTemplateFile) Then
@@ -349,7 +351,7 @@ Public Class XLSXHelper
     If FileType = ExportFileType.PDF Then
       xlBook.ExportAsFixedFormat(Excel.XlFixedFormatType.xlTypePDF, strFileName, Data.AcceptRejectRule.Cascade, False, False)
     ElseIf FileType = ExportFileType.CSV Then
-      xlBook.ExportAsFixedFormat(Excel.XlFileFormat.xlCSV, strFileName)
+      xlBook.SaveAs(strFileName, FileFormat:=Excel.XlFileFormat.xlCSV)
     Else
       xlSheet.SaveAs(strFileName)
     End If
@@ -389,7 +391,7 @@ Public Class XLSXHelper
 
     xpos = FileName.LastIndexOf("\")
     PathName = FileName.Substring(0, xpos + 1)
-    If Not Directory.Exists(PathName) Then Directory.CreateDirectory(PathName)
+    If PathName <> "" AndAlso Not Directory.Exists(PathName) Then Directory.CreateDirectory(PathName)
 
     xlApp = New Excel.Application
 
@@ -448,7 +450,7 @@ Public Class XLSXHelper
     If FileType = ExportFileType.PDF Then
       xlBook.ExportAsFixedFormat(Excel.XlFixedFormatType.xlTypePDF, strFileName, Data.AcceptRejectRule.Cascade, False, False)
     ElseIf FileType = ExportFileType.CSV Then
-      xlBook.ExportAsFixedFormat(Excel.XlFileFormat.xlCSV, strFileName)
+      xlBook.SaveAs(strFileName, FileFormat:=Excel.XlFileFormat.xlCSV)
     Else
       xlSheet.SaveAs(strFileName)
     End If
@@ -577,6 +579,7 @@ Public Class XLSXHelper
         ReleaseExcelObject(xlApp)
         ReleaseExcelObject(xlBook)
 
+        Return True
     End Function
 
     ''' <summary>

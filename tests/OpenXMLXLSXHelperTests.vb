@@ -4,8 +4,13 @@ Imports DocumentFormat.OpenXml.Spreadsheet
 Imports Xunit
 
 Public Class OpenXMLXLSXHelperTests
+    Implements IDisposable
 
     Private ReadOnly _folder As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString())
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        If Directory.Exists(_folder) Then Directory.Delete(_folder, True)
+    End Sub
 
     ''' <summary>Each sheet's name with its cells, as "reference" -> "type:text".</summary>
     Private Shared Function ReadWorkbook(ByVal file As String) As Dictionary(Of String, Dictionary(Of String, String))
