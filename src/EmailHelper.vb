@@ -19,7 +19,6 @@ Public Class EmailHelper
     ''' </summary>
     Public Sub New()
         EmailClient = New SmtpClient
-        EmailClient.Host = ""
     End Sub
 
     Public Property EmailHost

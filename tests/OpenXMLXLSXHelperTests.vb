@@ -4,13 +4,7 @@ Imports DocumentFormat.OpenXml.Spreadsheet
 Imports Xunit
 
 Public Class OpenXMLXLSXHelperTests
-    Implements IDisposable
-
-    Private ReadOnly _folder As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString())
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        If Directory.Exists(_folder) Then Directory.Delete(_folder, True)
-    End Sub
+    Inherits TestFolder
 
     ''' <summary>Each sheet's name with its cells, as "reference" -> "type:text".</summary>
     Private Shared Function ReadWorkbook(ByVal file As String) As Dictionary(Of String, Dictionary(Of String, String))
@@ -37,9 +31,9 @@ Public Class OpenXMLXLSXHelperTests
 
     <Fact>
     Public Sub ExportsDataTableWithHeaderSheetNameAndStartRow()
-        Assert.True(New OpenXMLXLSXHelper().ExportDatatableToXLSX(People(), _folder, "people", True, "Staff", 3))
+        Assert.True(New OpenXMLXLSXHelper().ExportDatatableToXLSX(People(), Folder, "people", True, "Staff", 3))
 
-        Dim cells = ReadWorkbook(Path.Combine(_folder, "people.xlsx"))("Staff")
+        Dim cells = ReadWorkbook(Path.Combine(Folder, "people.xlsx"))("Staff")
         Assert.Equal("String:Name", cells("A3"))
         Assert.Equal("String:Ann", cells("A4"))
         Assert.Equal("Number:41", cells("B4"))
@@ -50,9 +44,9 @@ Public Class OpenXMLXLSXHelperTests
 
     <Fact>
     Public Sub ExportsWithoutHeaderToSheet1()
-        Assert.True(New OpenXMLXLSXHelper().ExportDatatableToXLSX(People(), _folder, "plain.xlsx", False, " "))
+        Assert.True(New OpenXMLXLSXHelper().ExportDatatableToXLSX(People(), Folder, "plain.xlsx", False, " "))
 
-        Dim book = ReadWorkbook(Path.Combine(_folder, "plain.xlsx"))
+        Dim book = ReadWorkbook(Path.Combine(Folder, "plain.xlsx"))
         Assert.Equal({"Sheet1"}, book.Keys)
         Assert.Equal("String:Ann", book("Sheet1")("A1"))
         Assert.Equal("String:Bob", book("Sheet1")("A2"))
@@ -67,9 +61,9 @@ Public Class OpenXMLXLSXHelperTests
         codes.Rows.Add(1.5D)
         ds.Tables.Add(codes)
 
-        Assert.True(New OpenXMLXLSXHelper().ExportDataSetToXLSX(ds, _folder, "set"))
+        Assert.True(New OpenXMLXLSXHelper().ExportDataSetToXLSX(ds, Folder, "set"))
 
-        Dim book = ReadWorkbook(Path.Combine(_folder, "set.xlsx"))
+        Dim book = ReadWorkbook(Path.Combine(Folder, "set.xlsx"))
         Assert.Equal({"People", "Codes"}, book.Keys)
         Assert.Equal("String:Ann", book("People")("A2"))
         Assert.Equal("String:Code", book("Codes")("A1"))

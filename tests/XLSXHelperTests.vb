@@ -5,16 +5,10 @@ Imports Xunit
 
 ''' <summary>The exports run through the Excel stand-in in stubs/Excel, which saves plain text.</summary>
 Public Class XLSXHelperTests
-    Implements IDisposable
-
-    Private ReadOnly _folder As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString())
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        If Directory.Exists(_folder) Then Directory.Delete(_folder, True)
-    End Sub
+    Inherits TestFolder
 
     Private Function Saved(ByVal name As String) As String()
-        Return File.ReadAllLines(Path.Combine(_folder, name))
+        Return File.ReadAllLines(Path.Combine(Folder, name))
     End Function
 
     Private Shared Function People(ByVal name As String) As DataTable
@@ -33,13 +27,13 @@ Public Class XLSXHelperTests
         lv.Columns.Add("Qty")
         lv.Items.Add(New ListViewItem({"Ann", "3"}))
 
-        Assert.True(XLSXHelper.ExportListViewToXLSX(lv, True, True, XLSXHelper.ExportFileType.XLSX, _folder, "list", "", "Items"))
+        Assert.True(XLSXHelper.ExportListViewToXLSX(lv, True, True, XLSXHelper.ExportFileType.XLSX, Folder, "list", "", "Items"))
         Assert.Equal({"Items", "Name,Qty", "Ann,3", "", "Sheet2", "", "Sheet3", ""}, Saved("list.xlsx"))
     End Sub
 
     <Fact>
     Public Sub ExportsDataTableWithoutHeaderToCsv()
-        Assert.True(XLSXHelper.ExportDataTableToXLSX(People("People"), False, True, XLSXHelper.ExportFileType.CSV, _folder, "table", "", True))
+        Assert.True(XLSXHelper.ExportDataTableToXLSX(People("People"), False, True, XLSXHelper.ExportFileType.CSV, Folder, "table", "", True))
         Assert.Equal({"Ann,3", "Bob,"}, Saved("table.csv"))
     End Sub
 
@@ -50,7 +44,7 @@ Public Class XLSXHelperTests
         grid.Columns.Add(New BoundField With {.DataField = "Qty", .HeaderText = "How many"})
         grid.DataBind()
 
-        Assert.True(XLSXHelper.ExportGridViewToXLSX(grid, True, True, XLSXHelper.ExportFileType.PDF, _folder, "grid"))
+        Assert.True(XLSXHelper.ExportGridViewToXLSX(grid, True, True, XLSXHelper.ExportFileType.PDF, Folder, "grid"))
         Assert.Equal({"Sheet1", "Who,How many", "Ann,3", "Bob,&nbsp;", ""}, Saved("grid.pdf").Take(5))
     End Sub
 
@@ -62,7 +56,7 @@ Public Class XLSXHelperTests
         dgv.Rows.Add("Ann", "3")
         dgv.Rows.Add("Bob", "5")
 
-        Assert.True(XLSXHelper.ExportDataGridViewToXLSX(dgv, False, True, XLSXHelper.ExportFileType.XLS, _folder, "dgv"))
+        Assert.True(XLSXHelper.ExportDataGridViewToXLSX(dgv, False, True, XLSXHelper.ExportFileType.XLS, Folder, "dgv"))
         Assert.Equal({"Sheet1", "Ann,3", "Bob,5", ""}, Saved("dgv.xls").Take(4))
     End Sub
 
@@ -72,7 +66,7 @@ Public Class XLSXHelperTests
         ds.Tables.Add(People("People"))
         ds.Tables.Add(People("More"))
 
-        Assert.True(XLSXHelper.ExportDataSetToXLSX(ds, True, True, XLSXHelper.ExportFileType.XLSX, _folder, "set", "", 0, True))
+        Assert.True(XLSXHelper.ExportDataSetToXLSX(ds, True, True, XLSXHelper.ExportFileType.XLSX, Folder, "set", "", 0, True))
         Assert.Equal({"People", "Name,Qty", "Ann,3", "Bob,", "", "More", "Name,Qty", "Ann,3", "Bob,", "", "Sheet3", ""}, Saved("set.xlsx"))
     End Sub
 
