@@ -4,7 +4,8 @@ Imports ShareTorraTorLib
 ' reference and checks an email address.
 Module Program
     Sub Main(ByVal args As String())
-        Dim folder As String = If(args.Length > 0, args(0), "output")
+        ' Under Mono, MONO_IOMAP maps the library's backslashes in full paths only.
+        Dim folder As String = IO.Path.GetFullPath(If(args.Length > 0, args(0), "output"))
 
         Dim tbl As New DataTable("Orders")
         tbl.Columns.Add("Customer", GetType(String))
@@ -14,7 +15,7 @@ Module Program
 
         Dim helper As New OpenXMLXLSXHelper
         helper.ExportDatatableToXLSX(tbl, folder, "orders", True, "Orders")
-        Console.WriteLine("Written: " & IO.Path.GetFullPath(IO.Path.Combine(folder, "orders.xlsx")))
+        Console.WriteLine("Written: " & IO.Path.Combine(folder, "orders.xlsx"))
 
         Dim cell As New XLSXCell("AB12", "total")
         Console.WriteLine("AB12 is column " & cell.CellColumnIndex & ", row " & cell.CellRowIndex)
