@@ -119,7 +119,7 @@ Public Class Worksheet
 
     Friend Sub New(ByVal book As Workbook)
         _book = book
-        Cells = New Range(Me, 1, 1, 1, 1)
+        Cells = New Range(Me, 1, 1)
     End Sub
 
     Public Property Name As String
@@ -127,21 +127,18 @@ Public Class Worksheet
     ''' <summary>Its default property (row, column) gets a cell and sets that cell's value.</summary>
     Public ReadOnly Property Cells As Range
 
+    ''' <summary>
+    ''' Cell1 is a Range or an A1-style reference such as "AB12". Only the first cell is kept, as a
+    ''' text file has no borders or widths for the rest of the range.
+    ''' </summary>
     Public Function Range(ByVal Cell1 As Object, ByVal Cell2 As Object) As Range
-        Dim first As Range = ToRange(Cell1), last As Range = ToRange(Cell2)
-        Return New Range(Me, first.Row, first.Column, last.Row, last.Column)
-    End Function
-
-    ''' <summary>A Range, or an A1-style reference such as "AB12".</summary>
-    Private Function ToRange(ByVal cell As Object) As Range
-        If TypeOf cell Is Range Then Return cell
-        Dim reference As String = CStr(cell).ToUpper(), column As Integer, i As Integer
+        If TypeOf Cell1 Is Range Then Return Cell1
+        Dim reference As String = CStr(Cell1).ToUpper(), column As Integer, i As Integer
         While Char.IsLetter(reference(i))
             column = column * 26 + AscW(reference(i)) - AscW("A"c) + 1
             i += 1
         End While
-        Dim row As Integer = CInt(reference.Substring(i))
-        Return New Range(Me, row, column, row, column)
+        Return New Range(Me, CInt(reference.Substring(i)), column)
     End Function
 
     ''' <summary>Saves the workbook that holds this sheet.</summary>
@@ -167,30 +164,27 @@ End Class
 Public Class Range
     Private ReadOnly _sheet As Worksheet
     Private ReadOnly _borders As New Dictionary(Of XlBordersIndex, Border)
-    Friend ReadOnly Row, Column, LastRow, LastColumn As Integer
+    Private ReadOnly _row, _column As Integer
 
-    Friend Sub New(ByVal sheet As Worksheet, ByVal row As Integer, ByVal column As Integer, ByVal lastRow As Integer, ByVal lastColumn As Integer)
+    Friend Sub New(ByVal sheet As Worksheet, ByVal row As Integer, ByVal column As Integer)
         _sheet = sheet
-        Me.Row = row
-        Me.Column = column
-        Me.LastRow = lastRow
-        Me.LastColumn = lastColumn
+        _row = row
+        _column = column
     End Sub
 
     ''' <summary>Gets the cell at (row, column), counted from this range's first cell, or sets its value.</summary>
     Default Public Property Item(ByVal RowIndex As Object, ByVal ColumnIndex As Object) As Object
         Get
-            Dim r As Integer = Row + CInt(RowIndex) - 1, c As Integer = Column + CInt(ColumnIndex) - 1
-            Return New Range(_sheet, r, c, r, c)
+            Return New Range(_sheet, _row + CInt(RowIndex) - 1, _column + CInt(ColumnIndex) - 1)
         End Get
         Set(ByVal value As Object)
-            _sheet.Values(Tuple.Create(Row + CInt(RowIndex) - 1, Column + CInt(ColumnIndex) - 1)) = value
+            _sheet.Values(Tuple.Create(_row + CInt(RowIndex) - 1, _column + CInt(ColumnIndex) - 1)) = value
         End Set
     End Property
 
     Public ReadOnly Property EntireColumn As Range
         Get
-            Return New Range(_sheet, 1, Column, Integer.MaxValue, LastColumn)
+            Return New Range(_sheet, 1, _column)
         End Get
     End Property
 
