@@ -34,14 +34,11 @@ Public Class Application
 End Class
 
 Public Class Workbooks
-    Private ReadOnly _books As New List(Of Workbook)
-
     Public Function Add(Optional ByVal Template As Object = Nothing) As Workbook
         Dim book As New Workbook
         For i As Integer = 1 To 3
             book.AddSheet("Sheet" & i)
         Next
-        _books.Add(book)
         Return book
     End Function
 
@@ -64,12 +61,11 @@ Public Class Workbooks
                 Next
             End If
         Next
-        _books.Add(book)
         Return book
     End Function
 
+    ''' <summary>Workbooks live only in memory, so there is nothing to close.</summary>
     Public Sub Close()
-        _books.Clear()
     End Sub
 End Class
 
@@ -163,7 +159,6 @@ End Class
 
 Public Class Range
     Private ReadOnly _sheet As Worksheet
-    Private ReadOnly _borders As New Dictionary(Of XlBordersIndex, Border)
     Private ReadOnly _row, _column As Integer
 
     Friend Sub New(ByVal sheet As Worksheet, ByVal row As Integer, ByVal column As Integer)
@@ -193,10 +188,10 @@ Public Class Range
         Return True
     End Function
 
+    ''' <summary>A text file has no borders, so a new Border takes the line style and keeps it nowhere.</summary>
     Public ReadOnly Property Borders(ByVal Index As XlBordersIndex) As Border
         Get
-            If Not _borders.ContainsKey(Index) Then _borders(Index) = New Border
-            Return _borders(Index)
+            Return New Border
         End Get
     End Property
 End Class
