@@ -121,6 +121,9 @@ Public Class EmailHelper
             ReturnStatus = True
         Catch ex As Exception
             ReturnStatus = False
+        Finally
+            ' Closes the attached files, which Mono's MailMessage.Dispose would leave open.
+            MailMsg.Attachments.Dispose()
         End Try
 
 

@@ -119,7 +119,7 @@ Public Class FTPHelper
 
         Dim pos As Integer = 0
 
-        pos = _ftpAddress.LastIndexOf("/")
+        pos = _ftpAddress.TrimEnd("/"c).LastIndexOf("/")
 
         If pos > 5 Then
             FTPAddress = _ftpAddress.Substring(0, pos)
@@ -174,14 +174,15 @@ Public Class FTPHelper
             URLWithDirectory &= "/"
         End If
 
-        ' FileMode.Create overwrites an existing local file.
-        Dim stream As New FileStream(destination, FileMode.Create)
         Dim FTPRequest As FtpWebRequest = DirectCast(FtpWebRequest.Create(New Uri(URLWithDirectory & filename)), FtpWebRequest)
 
         FTPRequest.Method = WebRequestMethods.Ftp.DownloadFile
         FTPRequest.UseBinary = True
         FTPRequest.Credentials = New NetworkCredential(FTPUsername, FTPPW)
         Dim FTPResponse As FtpWebResponse = DirectCast(FTPRequest.GetResponse, FtpWebResponse)
+        ' The local file is opened once the server answers, so a failed request leaves none.
+        ' FileMode.Create overwrites an existing local file.
+        Dim stream As New FileStream(destination, FileMode.Create)
         Dim FTPSize As Long = 0
         Dim responseStream As Stream
         responseStream = FTPResponse.GetResponseStream()
@@ -236,8 +237,8 @@ Public Class FTPHelper
             Dim buffer((bufferLength)) As Byte
             Dim contentLength As Integer = 0
 
-            fileStream = fileInfo.OpenRead()
             requestStream = FTPRequest.GetRequestStream()
+            fileStream = fileInfo.OpenRead()
 
             contentLength = fileStream.Read(buffer, 0, bufferLength)
             While contentLength <> 0

@@ -15,6 +15,7 @@ Public Class NetworkHelper
             WReq = Nothing
             Return True
         Catch ex As Exception
+            If TypeOf ex Is WebException Then CType(ex, WebException).Response?.Close()
             WReq = Nothing
             Return False
         End Try

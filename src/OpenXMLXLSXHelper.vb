@@ -210,28 +210,33 @@ Public Class OpenXMLXLSXHelper
         Dim c As New Cell()
         Try
             '値をセットする
-            c.CellValue = New CellValue(CStr(cValue))
+            c.CellValue = New CellValue(Convert.ToString(cValue))
 
             ' Only Int32 and Decimal are typed Number. Double, Int64 and all other types fall to
-            ' String and are stored as text. The text itself comes from CStr, so it follows the
-            ' current culture's formatting.
+            ' String and are stored as text in the current culture's formatting; a DBNull field
+            ' gives an empty text. Numbers, booleans and dates are written in the file format's
+            ' own forms, whatever the culture.
             Select Case cValue.GetType.ToString
                 Case "System.Int32"
                     c.DataType = CellValues.Number
                 Case "System.Decimal"
+                    c.CellValue = New CellValue(CDec(cValue))
                     c.DataType = CellValues.Number
                 Case "System.Boolean"
+                    c.CellValue = New CellValue(If(CBool(cValue), "1", "0"))
                     c.DataType = CellValues.Boolean
                 Case "System.TimeSpan"
+                    ' A time is a date-time on Excel's day zero, 30 December 1899.
+                    c.CellValue = New CellValue(DateTime.FromOADate(0).Add(CType(cValue, TimeSpan)))
                     c.DataType = CellValues.Date
                 Case "System.DateTime"
+                    c.CellValue = New CellValue(CDate(cValue))
                     c.DataType = CellValues.Date
                 Case Else
                     c.DataType = CellValues.String
             End Select
         Catch ex As Exception
-            ' A DBNull field makes CStr throw and Nothing makes GetType throw, so either one ends
-            ' here as an empty cell typed Error.
+            ' Nothing makes GetType throw, so it ends here as an empty cell typed Error.
             c.CellValue = New CellValue("")
             c.DataType = CellValues.Error
         End Try

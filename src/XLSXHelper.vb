@@ -8,8 +8,8 @@ Public Class XLSXHelper
 
 
   ''' <summary>
-  ''' Picks the extension in GenerateDestinationFileName and the save path in each export. XLS gets
-  ''' no branch of its own at save time and goes through SaveAs like XLSX.
+  ''' Picks the extension in GenerateDestinationFileName and the save path in each export. XLS is
+  ''' saved in the Excel 97-2003 format.
   ''' </summary>
   Public Enum ExportFileType
     XLSX = 1
@@ -99,20 +99,24 @@ Public Class XLSXHelper
         xlRange.EntireColumn.AutoFit()
 
     ' ''Set the borders for the range that contains cells
-    xlRange.Borders(Excel.XlBordersIndex.xlEdgeTop).LineStyle = Excel.XlLineStyle.xlContinuous
-    xlRange.Borders(Excel.XlBordersIndex.xlEdgeLeft).LineStyle = Excel.XlLineStyle.xlContinuous
-    xlRange.Borders(Excel.XlBordersIndex.xlEdgeRight).LineStyle = Excel.XlLineStyle.xlContinuous
-        xlRange.Borders(Excel.XlBordersIndex.xlEdgeBottom).LineStyle = Excel.XlLineStyle.xlContinuous
-    xlRange.Borders(Excel.XlBordersIndex.xlInsideHorizontal).LineStyle = Excel.XlLineStyle.xlContinuous
-    xlRange.Borders(Excel.XlBordersIndex.xlInsideVertical).LineStyle = Excel.XlLineStyle.xlContinuous
+    If IncludeBorder Then
+      xlRange.Borders(Excel.XlBordersIndex.xlEdgeTop).LineStyle = Excel.XlLineStyle.xlContinuous
+      xlRange.Borders(Excel.XlBordersIndex.xlEdgeLeft).LineStyle = Excel.XlLineStyle.xlContinuous
+      xlRange.Borders(Excel.XlBordersIndex.xlEdgeRight).LineStyle = Excel.XlLineStyle.xlContinuous
+      xlRange.Borders(Excel.XlBordersIndex.xlEdgeBottom).LineStyle = Excel.XlLineStyle.xlContinuous
+      xlRange.Borders(Excel.XlBordersIndex.xlInsideHorizontal).LineStyle = Excel.XlLineStyle.xlContinuous
+      xlRange.Borders(Excel.XlBordersIndex.xlInsideVertical).LineStyle = Excel.XlLineStyle.xlContinuous
+    End If
 
     'Save the file
     strFileName = GenerateDestinationFileName(FilePath, FileName, FileType)
 
     If FileType = ExportFileType.PDF Then
-      xlBook.ExportAsFixedFormat(Excel.XlFixedFormatType.xlTypePDF, strFileName, Data.AcceptRejectRule.Cascade, False, False)
+      xlBook.ExportAsFixedFormat(Excel.XlFixedFormatType.xlTypePDF, strFileName, Excel.XlFixedFormatQuality.xlQualityStandard, False, False)
     ElseIf FileType = ExportFileType.CSV Then
       xlBook.SaveAs(strFileName, FileFormat:=Excel.XlFileFormat.xlCSV)
+    ElseIf FileType = ExportFileType.XLS Then
+      xlBook.SaveAs(strFileName, FileFormat:=Excel.XlFileFormat.xlExcel8)
     Else
       xlBook.SaveAs(strFileName)
     End If
@@ -206,20 +210,24 @@ Public Class XLSXHelper
         xlRange.EntireColumn.AutoFit()
 
     ' ''Set the borders for the range that contains cells
-    xlRange.Borders(Excel.XlBordersIndex.xlEdgeTop).LineStyle = Excel.XlLineStyle.xlContinuous
-    xlRange.Borders(Excel.XlBordersIndex.xlEdgeLeft).LineStyle = Excel.XlLineStyle.xlContinuous
-    xlRange.Borders(Excel.XlBordersIndex.xlEdgeRight).LineStyle = Excel.XlLineStyle.xlContinuous
-        xlRange.Borders(Excel.XlBordersIndex.xlEdgeBottom).LineStyle = Excel.XlLineStyle.xlContinuous
-    xlRange.Borders(Excel.XlBordersIndex.xlInsideHorizontal).LineStyle = Excel.XlLineStyle.xlContinuous
-    xlRange.Borders(Excel.XlBordersIndex.xlInsideVertical).LineStyle = Excel.XlLineStyle.xlContinuous
+    If IncludeBorder Then
+      xlRange.Borders(Excel.XlBordersIndex.xlEdgeTop).LineStyle = Excel.XlLineStyle.xlContinuous
+      xlRange.Borders(Excel.XlBordersIndex.xlEdgeLeft).LineStyle = Excel.XlLineStyle.xlContinuous
+      xlRange.Borders(Excel.XlBordersIndex.xlEdgeRight).LineStyle = Excel.XlLineStyle.xlContinuous
+      xlRange.Borders(Excel.XlBordersIndex.xlEdgeBottom).LineStyle = Excel.XlLineStyle.xlContinuous
+      xlRange.Borders(Excel.XlBordersIndex.xlInsideHorizontal).LineStyle = Excel.XlLineStyle.xlContinuous
+      xlRange.Borders(Excel.XlBordersIndex.xlInsideVertical).LineStyle = Excel.XlLineStyle.xlContinuous
+    End If
 
     'Save the file
     strFileName = GenerateDestinationFileName(FilePath, FileName, FileType)
 
     If FileType = ExportFileType.PDF Then
-      xlBook.ExportAsFixedFormat(Excel.XlFixedFormatType.xlTypePDF, strFileName, Data.AcceptRejectRule.Cascade, False, False)
+      xlBook.ExportAsFixedFormat(Excel.XlFixedFormatType.xlTypePDF, strFileName, Excel.XlFixedFormatQuality.xlQualityStandard, False, False)
     ElseIf FileType = ExportFileType.CSV Then
       xlBook.SaveAs(strFileName, FileFormat:=Excel.XlFileFormat.xlCSV)
+    ElseIf FileType = ExportFileType.XLS Then
+      xlBook.SaveAs(strFileName, FileFormat:=Excel.XlFileFormat.xlExcel8)
     Else
       xlBook.SaveAs(strFileName)
     End If
@@ -290,11 +298,11 @@ Public Class XLSXHelper
     Dim xlRange As Excel.Range
 
 
-    ' PathName keeps everything up to and including the last backslash. For example, "C:\Out\list"
-    ' gives "C:\Out\".
+    ' The file is saved under FilePath, so PathName is FilePath with FileName's folder, up to and
+    ' including its last backslash. For example, "C:\Out" and "2024\list" give "C:\Out\2024\".
     xpos = FileName.LastIndexOf("\")
-    PathName = FileName.Substring(0, xpos + 1)
-    If PathName <> "" AndAlso Not Directory.Exists(PathName) Then Directory.CreateDirectory(PathName)
+    PathName = AddSlash(FilePath) & FileName.Substring(0, xpos + 1)
+    If Not Directory.Exists(PathName) Then Directory.CreateDirectory(PathName)
 
     xlApp = New Excel.Application
     If File.Exists(ExcelTemplateFile) Then
@@ -338,20 +346,24 @@ Public Class XLSXHelper
     xlRange.EntireColumn.AutoFit()
 
     ' ''Set the borders for the range that contains cells
-    xlRange.Borders(Excel.XlBordersIndex.xlEdgeTop).LineStyle = Excel.XlLineStyle.xlContinuous
-    xlRange.Borders(Excel.XlBordersIndex.xlEdgeLeft).LineStyle = Excel.XlLineStyle.xlContinuous
-    xlRange.Borders(Excel.XlBordersIndex.xlEdgeRight).LineStyle = Excel.XlLineStyle.xlContinuous
-    xlRange.Borders(Excel.XlBordersIndex.xlEdgeBottom).LineStyle = Excel.XlLineStyle.xlContinuous
-    xlRange.Borders(Excel.XlBordersIndex.xlInsideHorizontal).LineStyle = Excel.XlLineStyle.xlContinuous
-    xlRange.Borders(Excel.XlBordersIndex.xlInsideVertical).LineStyle = Excel.XlLineStyle.xlContinuous
+    If IncludeBorder Then
+      xlRange.Borders(Excel.XlBordersIndex.xlEdgeTop).LineStyle = Excel.XlLineStyle.xlContinuous
+      xlRange.Borders(Excel.XlBordersIndex.xlEdgeLeft).LineStyle = Excel.XlLineStyle.xlContinuous
+      xlRange.Borders(Excel.XlBordersIndex.xlEdgeRight).LineStyle = Excel.XlLineStyle.xlContinuous
+      xlRange.Borders(Excel.XlBordersIndex.xlEdgeBottom).LineStyle = Excel.XlLineStyle.xlContinuous
+      xlRange.Borders(Excel.XlBordersIndex.xlInsideHorizontal).LineStyle = Excel.XlLineStyle.xlContinuous
+      xlRange.Borders(Excel.XlBordersIndex.xlInsideVertical).LineStyle = Excel.XlLineStyle.xlContinuous
+    End If
 
     'Save the file
     strFileName = GenerateDestinationFileName(FilePath, FileName, FileType)
 
     If FileType = ExportFileType.PDF Then
-      xlBook.ExportAsFixedFormat(Excel.XlFixedFormatType.xlTypePDF, strFileName, Data.AcceptRejectRule.Cascade, False, False)
+      xlBook.ExportAsFixedFormat(Excel.XlFixedFormatType.xlTypePDF, strFileName, Excel.XlFixedFormatQuality.xlQualityStandard, False, False)
     ElseIf FileType = ExportFileType.CSV Then
       xlBook.SaveAs(strFileName, FileFormat:=Excel.XlFileFormat.xlCSV)
+    ElseIf FileType = ExportFileType.XLS Then
+      xlSheet.SaveAs(strFileName, FileFormat:=Excel.XlFileFormat.xlExcel8)
     Else
       xlSheet.SaveAs(strFileName)
     End If
@@ -369,9 +381,8 @@ Public Class XLSXHelper
   End Function
 
   ''' <summary>
-  ''' Stops one short of RowCount, so the grid's last row is not exported (that is the new-row
-  ''' placeholder when users may add rows). Every exported cell must have a Value, because
-  ''' Value.ToString is called without a null check.
+  ''' Leaves out the new-row placeholder that the grid shows when users may add rows. Every
+  ''' exported cell must have a Value, because Value.ToString is called without a null check.
   ''' </summary>
   Public Shared Function ExportDataGridViewToXLSX(ByVal dgv As System.Windows.Forms.DataGridView, ByVal ToIncludeHeader As Boolean, ByVal IncludeBorder As Boolean, ByVal FileType As ExportFileType, ByVal FilePath As String, ByVal FileName As String, Optional ByVal ExcelTemplateFile As String = "", Optional ByVal CustomSheetName As String = "") As Boolean
 
@@ -390,8 +401,8 @@ Public Class XLSXHelper
 
 
     xpos = FileName.LastIndexOf("\")
-    PathName = FileName.Substring(0, xpos + 1)
-    If PathName <> "" AndAlso Not Directory.Exists(PathName) Then Directory.CreateDirectory(PathName)
+    PathName = AddSlash(FilePath) & FileName.Substring(0, xpos + 1)
+    If Not Directory.Exists(PathName) Then Directory.CreateDirectory(PathName)
 
     xlApp = New Excel.Application
 
@@ -410,6 +421,7 @@ Public Class XLSXHelper
     'Write the Column Header
     colCount = dgv.Columns.Count
     rowCount = dgv.Rows.Count
+    If dgv.NewRowIndex >= 0 Then rowCount -= 1
 
     If ToIncludeHeader Then '' we want to include the datagridview headers
       rowCount += 1
@@ -417,7 +429,7 @@ Public Class XLSXHelper
         xlSheet.Cells(1, iCtr + 1) = dgv.Columns(iCtr).HeaderText
       Next
 
-      For jCtr As Integer = 0 To dgv.RowCount - 2
+      For jCtr As Integer = 0 To rowCount - 2
         For iCtr As Integer = 0 To dgv.ColumnCount - 1
           xlSheet.Cells(jCtr + 2, iCtr + 1) = dgv.Item(iCtr, jCtr).Value.ToString
         Next
@@ -425,7 +437,7 @@ Public Class XLSXHelper
 
     Else '' we do not want to include the datagrid headers
 
-      For jCtr As Integer = 0 To dgv.RowCount - 2
+      For jCtr As Integer = 0 To rowCount - 1
         For iCtr As Integer = 0 To dgv.ColumnCount - 1
           xlSheet.Cells(jCtr + 1, iCtr + 1) = dgv.Item(iCtr, jCtr).Value.ToString
         Next
@@ -437,20 +449,24 @@ Public Class XLSXHelper
         xlRange.EntireColumn.AutoFit()
 
     ' ''Set the borders for the range that contains cells
-    xlRange.Borders(Excel.XlBordersIndex.xlEdgeTop).LineStyle = Excel.XlLineStyle.xlContinuous
-    xlRange.Borders(Excel.XlBordersIndex.xlEdgeLeft).LineStyle = Excel.XlLineStyle.xlContinuous
-    xlRange.Borders(Excel.XlBordersIndex.xlEdgeRight).LineStyle = Excel.XlLineStyle.xlContinuous
-        xlRange.Borders(Excel.XlBordersIndex.xlEdgeBottom).LineStyle = Excel.XlLineStyle.xlContinuous
-    xlRange.Borders(Excel.XlBordersIndex.xlInsideHorizontal).LineStyle = Excel.XlLineStyle.xlContinuous
-    xlRange.Borders(Excel.XlBordersIndex.xlInsideVertical).LineStyle = Excel.XlLineStyle.xlContinuous
+    If IncludeBorder Then
+      xlRange.Borders(Excel.XlBordersIndex.xlEdgeTop).LineStyle = Excel.XlLineStyle.xlContinuous
+      xlRange.Borders(Excel.XlBordersIndex.xlEdgeLeft).LineStyle = Excel.XlLineStyle.xlContinuous
+      xlRange.Borders(Excel.XlBordersIndex.xlEdgeRight).LineStyle = Excel.XlLineStyle.xlContinuous
+      xlRange.Borders(Excel.XlBordersIndex.xlEdgeBottom).LineStyle = Excel.XlLineStyle.xlContinuous
+      xlRange.Borders(Excel.XlBordersIndex.xlInsideHorizontal).LineStyle = Excel.XlLineStyle.xlContinuous
+      xlRange.Borders(Excel.XlBordersIndex.xlInsideVertical).LineStyle = Excel.XlLineStyle.xlContinuous
+    End If
 
         'Save the file
     strFileName = GenerateDestinationFileName(FilePath, FileName, FileType)
 
     If FileType = ExportFileType.PDF Then
-      xlBook.ExportAsFixedFormat(Excel.XlFixedFormatType.xlTypePDF, strFileName, Data.AcceptRejectRule.Cascade, False, False)
+      xlBook.ExportAsFixedFormat(Excel.XlFixedFormatType.xlTypePDF, strFileName, Excel.XlFixedFormatQuality.xlQualityStandard, False, False)
     ElseIf FileType = ExportFileType.CSV Then
       xlBook.SaveAs(strFileName, FileFormat:=Excel.XlFileFormat.xlCSV)
+    ElseIf FileType = ExportFileType.XLS Then
+      xlSheet.SaveAs(strFileName, FileFormat:=Excel.XlFileFormat.xlExcel8)
     Else
       xlSheet.SaveAs(strFileName)
     End If
@@ -545,12 +561,14 @@ Public Class XLSXHelper
             xlRange.EntireColumn.AutoFit()
 
             ' ''Set the borders for the range that contains cells
-            xlRange.Borders(Excel.XlBordersIndex.xlEdgeTop).LineStyle = Excel.XlLineStyle.xlContinuous
-            xlRange.Borders(Excel.XlBordersIndex.xlEdgeLeft).LineStyle = Excel.XlLineStyle.xlContinuous
-            xlRange.Borders(Excel.XlBordersIndex.xlEdgeRight).LineStyle = Excel.XlLineStyle.xlContinuous
-            xlRange.Borders(Excel.XlBordersIndex.xlEdgeBottom).LineStyle = Excel.XlLineStyle.xlContinuous
-            xlRange.Borders(Excel.XlBordersIndex.xlInsideHorizontal).LineStyle = Excel.XlLineStyle.xlContinuous
-            xlRange.Borders(Excel.XlBordersIndex.xlInsideVertical).LineStyle = Excel.XlLineStyle.xlContinuous
+            If IncludeBorder Then
+                xlRange.Borders(Excel.XlBordersIndex.xlEdgeTop).LineStyle = Excel.XlLineStyle.xlContinuous
+                xlRange.Borders(Excel.XlBordersIndex.xlEdgeLeft).LineStyle = Excel.XlLineStyle.xlContinuous
+                xlRange.Borders(Excel.XlBordersIndex.xlEdgeRight).LineStyle = Excel.XlLineStyle.xlContinuous
+                xlRange.Borders(Excel.XlBordersIndex.xlEdgeBottom).LineStyle = Excel.XlLineStyle.xlContinuous
+                xlRange.Borders(Excel.XlBordersIndex.xlInsideHorizontal).LineStyle = Excel.XlLineStyle.xlContinuous
+                xlRange.Borders(Excel.XlBordersIndex.xlInsideVertical).LineStyle = Excel.XlLineStyle.xlContinuous
+            End If
 
             SheetCtr += 1
 
@@ -562,11 +580,13 @@ Public Class XLSXHelper
 
         If FileType = ExportFileType.PDF Then
             ' Exporting the workbook to PDF includes every sheet written in the loop above.
-            xlBook.ExportAsFixedFormat(Excel.XlFixedFormatType.xlTypePDF, strFileName, Data.AcceptRejectRule.Cascade, False, False)
+            xlBook.ExportAsFixedFormat(Excel.XlFixedFormatType.xlTypePDF, strFileName, Excel.XlFixedFormatQuality.xlQualityStandard, False, False)
         ElseIf FileType = ExportFileType.CSV Then
             ' Excel's CSV format holds a single sheet, so only the active sheet's data ends up in
             ' the file.
             xlBook.SaveAs(strFileName, FileFormat:=Excel.XlFileFormat.xlCSV)
+        ElseIf FileType = ExportFileType.XLS Then
+            xlBook.SaveAs(strFileName, FileFormat:=Excel.XlFileFormat.xlExcel8)
         Else
             xlBook.SaveAs(strFileName)
         End If

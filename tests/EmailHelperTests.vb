@@ -23,6 +23,7 @@ Public Class EmailHelperTests
 
         Assert.True(New EmailHelper("127.0.0.1").SendEmail("sender@example.com", "Sales Desk", "ann@example.com; bob@example.com", "carl@example.com", "dora@example.com",
             "Monthly report", "<b>Totals</b>", True, New List(Of String) From {attachment, Path.Combine(Folder, "missing.txt")}, ReplyTo:="reply@example.com"))
+        File.WriteAllText(attachment, "the attachment is released once sent")
 
         Dim mail As String = Received().Single()
         Assert.Matches("(?m)^From: ""?Sales Desk""? <sender@example.com>", mail)

@@ -42,6 +42,8 @@ Public Class FTPHelperTests
         ftp.ListDirectory("docs")
         Assert.True(ftp.DownloadFile("a.bin", _local))
         Assert.Equal(_bytes, File.ReadAllBytes(Path.Combine(_local, "a.bin")))
+        Assert.Throws(Of WebException)(Function() ftp.DownloadFile("missing.bin", _local))
+        Assert.False(File.Exists(Path.Combine(_local, "missing.bin")))
     End Sub
 
     <Fact>

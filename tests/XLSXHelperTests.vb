@@ -38,7 +38,7 @@ Public Class XLSXHelperTests
     End Sub
 
     <Fact>
-    Public Sub ExportsGridViewWithPlainFileNameToPdf()
+    Public Sub ExportsGridViewWithPlainFileNameOrSubfolderToPdf()
         Dim grid As New GridView With {.AutoGenerateColumns = False, .DataSource = People("People")}
         grid.Columns.Add(New BoundField With {.DataField = "Name", .HeaderText = "Who"})
         grid.Columns.Add(New BoundField With {.DataField = "Qty", .HeaderText = "How many"})
@@ -46,6 +46,8 @@ Public Class XLSXHelperTests
 
         Assert.True(XLSXHelper.ExportGridViewToXLSX(grid, True, True, XLSXHelper.ExportFileType.PDF, Folder, "grid"))
         Assert.Equal({"Sheet1", "Who,How many", "Ann,3", "Bob,&nbsp;", ""}, Saved("grid.pdf").Take(5))
+        Assert.True(XLSXHelper.ExportGridViewToXLSX(grid, True, True, XLSXHelper.ExportFileType.PDF, Folder, "sub\grid"))
+        Assert.Equal(Saved("grid.pdf"), Saved(Path.Combine("sub", "grid.pdf")))
     End Sub
 
     <Fact>
@@ -58,6 +60,9 @@ Public Class XLSXHelperTests
 
         Assert.True(XLSXHelper.ExportDataGridViewToXLSX(dgv, False, True, XLSXHelper.ExportFileType.XLS, Folder, "dgv"))
         Assert.Equal({"Sheet1", "Ann,3", "Bob,5", ""}, Saved("dgv.xls").Take(4))
+        dgv.AllowUserToAddRows = False
+        Assert.True(XLSXHelper.ExportDataGridViewToXLSX(dgv, False, True, XLSXHelper.ExportFileType.XLS, Folder, "all"))
+        Assert.Equal({"Sheet1", "Ann,3", "Bob,5", ""}, Saved("all.xls").Take(4))
     End Sub
 
     <Fact>

@@ -21,8 +21,13 @@ Public Enum XlFixedFormatType
     xlTypePDF = 0
 End Enum
 
+Public Enum XlFixedFormatQuality
+    xlQualityStandard = 0
+End Enum
+
 Public Enum XlFileFormat
     xlCSV = 6
+    xlExcel8 = 56
 End Enum
 
 Public Class Application
@@ -138,8 +143,8 @@ Public Class Worksheet
     End Function
 
     ''' <summary>Saves the workbook that holds this sheet.</summary>
-    Public Sub SaveAs(ByVal Filename As String)
-        _book.SaveAs(Filename)
+    Public Sub SaveAs(ByVal Filename As String, Optional ByVal FileFormat As Object = Nothing)
+        _book.SaveAs(Filename, FileFormat)
     End Sub
 
     Friend Sub WriteRows(ByVal writer As TextWriter)
