@@ -168,8 +168,6 @@ Public Class FTPHelper
             destination &= "\" & filename
         End If
 
-        Dim dwnFile As String = ""
-
         If Not Right(URLWithDirectory, 1) = "/" Then
             URLWithDirectory &= "/"
         End If
@@ -183,10 +181,8 @@ Public Class FTPHelper
         ' The local file is opened once the server answers, so a failed request leaves none.
         ' FileMode.Create overwrites an existing local file.
         Dim stream As New FileStream(destination, FileMode.Create)
-        Dim FTPSize As Long = 0
         Dim responseStream As Stream
         responseStream = FTPResponse.GetResponseStream()
-        FTPSize = FTPResponse.ContentLength
         Dim bufferSize As Integer = 2048
         Dim readCount As Integer = 0
         ' In VB the bound is the upper index, so this holds 2049 bytes. Reads use only 2048 of
@@ -261,7 +257,6 @@ Public Class FTPHelper
     ''' returning.
     ''' </summary>
     Public Sub TestConnection()
-        Dim sb As New StringBuilder
         Dim FTPRequest As FtpWebRequest = DirectCast(FtpWebRequest.Create(New Uri(FTPAddress)), FtpWebRequest)
         FTPRequest.Method = WebRequestMethods.Ftp.ListDirectory
         FTPRequest.Credentials = New NetworkCredential(FTPUsername, FTPPW)

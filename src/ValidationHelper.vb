@@ -17,7 +17,6 @@ Public Class ValidationHelper
     ''' <param name="TextToReplace">文字列群 </param>
     ''' <param name="ReplacedText">replacement text</param>
     Public Shared Function ReplaceText(ByVal Text As String, ByVal TextToReplace() As String, ByVal ReplacedText As String) As String
-        Dim reg As New Regex("")
         For i As Integer = 0 To TextToReplace.Length - 1
             ' Each entry must be non-empty, because Nothing or "" makes Replace throw.
             Text = Text.Replace(TextToReplace(i), ReplacedText)

@@ -21,7 +21,6 @@ Public Class XLSXCell
 
     Public Function RetrieveColumnIndex(ByVal CellName As String) As String
         Dim _ColumnIndex As Integer
-        Dim _RetrunString As String = ""
 
         CellName = CellName.ToUpper()
         _ColumnIndex = 0
