@@ -8,9 +8,9 @@ Public Class EmailHelper
 
     Dim EmailClient As SmtpClient
 
-    Public Sub New(ByVal _EmaiLServer As String)
+    Public Sub New(ByVal _EmailServer As String)
         EmailClient = New SmtpClient
-        EmailClient.Host = _EmaiLServer
+        EmailClient.Host = _EmailServer
     End Sub
 
     ''' <summary>

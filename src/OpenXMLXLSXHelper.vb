@@ -141,8 +141,8 @@ Public Class OpenXMLXLSXHelper
         'sheetDataに転送
         For i As Integer = 0 To tbl.Rows.Count - 1
             Dim dr As DataRow = tbl.Rows(i)
-            Dim cellIndex As Integer = i + StartingRowIndex
-            sheetData.AppendChild(ConvertDataRowToContentRow(dr, cellIndex))
+            Dim rowIndex As Integer = i + StartingRowIndex
+            sheetData.AppendChild(ConvertDataRowToContentRow(dr, rowIndex))
         Next
 
         Return s

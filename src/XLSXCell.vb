@@ -8,14 +8,14 @@ Public Class XLSXCell
     Public Sub New(ByVal _CellName As String, ByVal _CellValue As String)
         CellName = _CellName
         CellValue = _CellValue
-        Dim _SplittedString As String = StringFunc.Get_NumberFromString(CellName)
+        Dim _RowDigits As String = StringFunc.Get_NumberFromString(CellName)
 
         ' With no row digits, the row defaults to 1 and the column stays 0.
-        If _SplittedString = "" Then
+        If _RowDigits = "" Then
             CellRowIndex = 1
         Else
-            Me.CellColumnIndex = CInt(RetrieveColumnIndex(CellName.Substring(0, CellName.Length - _SplittedString.Length)))
-            CellRowIndex = CInt(_SplittedString)
+            Me.CellColumnIndex = CInt(RetrieveColumnIndex(CellName.Substring(0, CellName.Length - _RowDigits.Length)))
+            CellRowIndex = CInt(_RowDigits)
         End If
     End Sub
 
