@@ -86,7 +86,7 @@ Public Class OpenXMLXLSXHelper
                 ' while its SheetID is 1. Names are used as they are, so trimmed table names must
                 ' differ from each other and from these generated names.
                 If ds.Tables(i).TableName.Trim.Length = 0 Then
-                    sheetName = "Sheet" & i
+                    sheetName = shtHead & i
                 Else
                     sheetName = ds.Tables(i).TableName.Trim
                 End If

@@ -75,7 +75,7 @@ Public Class ValidationHelper
 
     Public Shared Function IsNum(ByVal number As String) As Boolean
         ' {0,} also matches the empty string, so "" returns True. Signs and decimal points fail.
-        Return Regex.IsMatch(number, "^[0-9]{0,}$")
+        Return Regex.IsMatch(number, IsNum_Rule)
     End Function
 
 End Class
