@@ -143,10 +143,8 @@ Public Class FTPHelper
         Dim s As String = sr.ReadLine()
 
         While s IsNot Nothing
-            If s IsNot Nothing Then
-                sb.Append(s)
-                sb.Append("\n")
-            End If
+            sb.Append(s)
+            sb.Append("\n")
             s = sr.ReadLine()
         End While
         sb.Remove(sb.ToString().LastIndexOf("\n"), 1)
@@ -230,7 +228,7 @@ Public Class FTPHelper
 
 
             Dim bufferLength As Integer = 2048
-            Dim buffer((bufferLength)) As Byte
+            Dim buffer(bufferLength) As Byte
             Dim contentLength As Integer = 0
 
             requestStream = FTPRequest.GetRequestStream()
@@ -286,7 +284,7 @@ Public Class FTPHelper
         Dim st As String = FTPStream.ReadLine()
 
         While Not st Is Nothing
-            If Not st Is Nothing Then tmp.Add(st)
+            tmp.Add(st)
             st = FTPStream.ReadLine
         End While
 

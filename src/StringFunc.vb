@@ -127,14 +127,11 @@ Public Class StringFunc
     ''' <returns>result</returns>
     Public Shared Function Coalesce(ByVal OrigText As Object, Optional ByVal DefaultValue As String = "") As String
         Dim tmpStr = DefaultValue
-        Try
-            ' Nothing is not DBNull, so it converts to Nothing rather than to DefaultValue. The
-            ' empty Finally does not stop cast errors from propagating.
-            If Not IsDBNull(OrigText) Then
-                tmpStr = CType(OrigText, String)
-            End If
-        Finally
-        End Try
+        ' Nothing is not DBNull, so it converts to Nothing rather than to DefaultValue. A value
+        ' that can't be cast to String throws.
+        If Not IsDBNull(OrigText) Then
+            tmpStr = CType(OrigText, String)
+        End If
         Return tmpStr
     End Function
 
