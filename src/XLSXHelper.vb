@@ -4,7 +4,7 @@ Imports System.Runtime.InteropServices
 
 Public Class XLSXHelper
 
-#Region "Variables and $ Constants"
+#Region "Variables and Constants"
 
 
   ''' <summary>
@@ -135,7 +135,7 @@ Public Class XLSXHelper
 
 #End Region
 
-#Region "Datable export to excel"
+#Region "DataTable export to excel"
   ''' <summary>
   ''' Values are assigned as objects rather than strings, so numbers and dates keep their type in
   ''' Excel. DBNull cells are skipped and stay empty.
